@@ -49,5 +49,17 @@ namespace EventSig
 			// Run blocks, pumping messages until this form closes.
 			Application.Run(new EventSigForm());
 		}
+
+		private int m_FireCount;
+
+		private void m_FireButton_Click(object sender, System.EventArgs e)
+		{
+			MySource source = new MySource();
+			MySink sink = new MySink();
+			source.m_NewNumberEvent += new EventHandler(sink.OnNewNumber);
+			NewNumberArg arg = new NewNumberArg();
+			arg.num = ++m_FireCount;
+			source.FireNewNumberEvent(arg);
+		}
 	}
 }
