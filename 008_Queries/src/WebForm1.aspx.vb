@@ -39,10 +39,10 @@ Public Class WebForm1
 
 		' The DataLibrary is kept in Application state, so every user and request shares one
 		' instance, created by whichever handler runs first.
-		Dim myData As DataLibrary = DirectCast(Application.Get("DataLibrary"),DataLibrary)
+		Dim myData As DataService = DirectCast(Application.Get("DataLibrary"),DataService)
 
 		If (myData Is Nothing) Then
-			myData = New DataLibrary
+			myData = New DataService
 		End If
 
 		Application.Set("DataLibrary", myData)
@@ -54,26 +54,26 @@ Public Class WebForm1
 	End Sub
 
 	Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-		Dim myData As DataLibrary = DirectCast(Application.Get("DataLibrary"),DataLibrary)
+		Dim myData As DataService = DirectCast(Application.Get("DataLibrary"),DataService)
 
 		If (myData Is Nothing) Then
-			myData = New DataLibrary
+			myData = New DataService
 		End If
 
 		Application.Set("DataLibrary", myData)
 
 		'bind the grid
-		DataGrid1.DataSource = myData.FindProductName(SearchBox.Text)
+		DataGrid1.DataSource = myData(SearchBox.Text)
 		DataGrid1.DataBind()
 	End Sub
 
 	Private Sub categoryButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles categoryButton.Click
 
 		Dim id As Integer
-		Dim myData As DataLibrary = DirectCast(Application.Get("DataLibrary"), DataLibrary)
+		Dim myData As DataService = DirectCast(Application.Get("DataLibrary"), DataService)
 
 		If (myData Is Nothing) Then
-			myData = New DataLibrary
+			myData = New DataService
 			Application.Set("DataLibrary", myData)
 		End If
 
@@ -89,7 +89,7 @@ Public Class WebForm1
 		End Try
 
 		'bind the grid
-		DataGrid1.DataSource = myData.ProductByCategory(id)
+		DataGrid1.DataSource = myData(id)
 		DataGrid1.DataBind()
 
 	End Sub
