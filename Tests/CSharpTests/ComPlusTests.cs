@@ -34,7 +34,7 @@ public class CSharpCOMPlusQueuedComponentTests
 	public void OrderShippedWithoutAServerWritesToTheApplicationLog()
 	{
 		var log = new EventLog("Application");
-		int before = log.Entries.Count;
+		int before = EventLog.Exists("Application") ? log.Entries.Count : 0;
 		((ILazyDataBaseAccess)new WithoutServer()).OrderShipped(10278);
 		Assert.Contains(log.Entries.Cast<EventLogEntry>().Skip(before), e => e.Source == "COMPlusQueuedComponent");
 	}

@@ -23,7 +23,7 @@ Public Class COMPlusQueuedComponentTests
     <Fact>
     Public Sub OrderShippedWithoutAServerWritesToTheApplicationLog()
         Dim log As New EventLog("Application")
-        Dim before As Integer = log.Entries.Count
+        Dim before As Integer = If(EventLog.Exists("Application"), log.Entries.Count, 0)
         CType(New WithoutServer(), ILazyDataBaseAccess).OrderShipped(10365)
         Assert.Contains(log.Entries.Cast(Of EventLogEntry)().Skip(before), Function(e) e.Source = "COMPlusQueuedComponent")
     End Sub
