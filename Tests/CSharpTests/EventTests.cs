@@ -1,22 +1,14 @@
 extern alias Part009;
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
 using System.Threading;
+using System.Windows.Forms;
 using Xunit;
 
 public class EventTests
 {
-	[Fact]
-	public void AsynchEventsFireSynchDeliversOnTheCallingThread()
-	{
-		var source = new AsynchEvents.MySource();
-		int seen = 0, thread = 0;
-		source.OnNumberEvent += n => { seen = n; thread = Thread.CurrentThread.ManagedThreadId; };
-		source.FireSynch(3);
-		Assert.Equal(3, seen);
-		Assert.Equal(Thread.CurrentThread.ManagedThreadId, thread);
-	}
-
 	[Fact]
 	public void AsynchEventsFireAsynchDeliversEachSubscriberOnAnotherThread()
 	{
@@ -37,39 +29,83 @@ public class EventTests
 		Assert.All(threads, t => Assert.Equal(3, t / 1000));
 	}
 
-	[Fact]
-	public void EventsDemoSourceDeliversEachValueToItsSubscriber()
+	// Runs a click or a start on this thread and reads each message box that it opens, in order, as
+	// "caption: message", closing each one.
+	private static List<string> Boxes(Action action)
 	{
-		var source = new MySource();
-		var seen = new List<int>();
-		source.m_OnNumberEvent += seen.Add;
-		source.FireEvent(1);
-		source.FireEvent(2);
-		source.FireEvent(3);
-		Assert.Equal(new[] { 1, 2, 3 }, seen);
+		var boxes = new List<string>();
+		var seen = new HashSet<Form>();
+		var boxForm = typeof(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic);
+		var message = boxForm.GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
+		using (var watch = new System.Windows.Forms.Timer { Interval = 100 })
+		{
+			watch.Tick += (s, e) =>
+			{
+				foreach (var box in Application.OpenForms.Cast<Form>().Where(f => boxForm.IsInstanceOfType(f) && seen.Add(f)).ToArray())
+				{
+					boxes.Add(box.Text + ": " + message.GetValue(box));
+					box.Close();
+				}
+			};
+			watch.Start();
+			action();
+		}
+		return boxes;
 	}
 
 	[Fact]
-	public void EventSigSourceHandsItselfAndTheArgumentToSubscribers()
+	public void AsynchEventsSynchEventShowsOneBoxOnTheFormsThread()
 	{
-		var source = new EventSig.MySource();
-		source.FireNewNumberEvent(EventArgs.Empty);
-		object sender = null, args = null;
-		source.m_NewNumberEvent += (s, e) => { sender = s; args = e; };
-		source.FireNewNumberEvent(EventArgs.Empty);
-		Assert.Same(source, sender);
-		Assert.Same(EventArgs.Empty, args);
+		using (var form = new AsynchEvents.ClientForm())
+		{
+			form.Show();
+			var boxes = Boxes(() => ((Button)form.Controls["SynchEvent"]).PerformClick());
+			Assert.StartsWith("Main Form is on thread ", form.Text);
+			Assert.Equal(new[] { form.Text.Replace("Main Form", "Sink") + ": OnNumberChanged. New value is 3" }, boxes);
+		}
 	}
 
 	[Fact]
-	public void EventAccessorsSourceRaisesOnlyWithASubscriber()
+	public void DelegatesDemoUseDelegateRunsTheChainThenWithoutTheLastCopy()
 	{
-		var source = new Part009::MySource();
-		source.FireEvent(1);
-		int seen = 0;
-		source.NumberChangedEvent += n => seen = n;
-		source.FireEvent(1);
-		Assert.Equal(1, seen);
+		using (var form = new DelegatesDemo.Form1())
+		{
+			form.Show();
+			Assert.Equal(new[] {
+				"MyClass.SomeMethod1: num1 = 1 num2 = 2", "MyClass.SomeMethod2: num1 = 1 num2 = 2", "MyClass.SomeMethod2: num1 = 1 num2 = 2",
+				"MyClass.SomeMethod1: num1 = 3 num2 = 4", "MyClass.SomeMethod2: num1 = 3 num2 = 4",
+				"MyClass.SomeMethod1: num1 = 2 num2 = 4", "MyClass.SomeMethod2: num1 = 2 num2 = 4" },
+				Boxes(() => ((Button)form.Controls["UseDelegate"]).PerformClick()));
+		}
+	}
+
+	[Fact]
+	public void EventsDemoPublishShowsEachValue()
+	{
+		using (var form = new EventsDemo.Form1())
+		{
+			form.Show();
+			Assert.Equal(new[] { "MySink.OnNumberChanged: New value is 1", "MySink.OnNumberChanged: New value is 2", "MySink.OnNumberChanged: New value is 3" },
+				Boxes(() => ((Button)form.Controls["m_Button"]).PerformClick()));
+		}
+	}
+
+	[Fact]
+	public void EventSigFireEventShowsTheNumberOfClicks()
+	{
+		using (var form = new EventSig.EventSigForm())
+		{
+			form.Show();
+			var fire = (Button)form.Controls["m_FireButton"];
+			Assert.Equal(new[] { ": The new number is 1", ": The new number is 2" }, Boxes(() => { fire.PerformClick(); fire.PerformClick(); }));
+		}
+	}
+
+	[Fact]
+	public void EventAccessorsStartShowsTheFirstValue()
+	{
+		var main = typeof(Part009::Startup).GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static);
+		Assert.Equal(new[] { "MySink.OnNumberChanged: New value is 1" }, Boxes(() => main.Invoke(null, null)));
 	}
 
 	[Fact]
