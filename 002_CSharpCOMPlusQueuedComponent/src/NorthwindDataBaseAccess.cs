@@ -15,7 +15,7 @@ namespace CSharpCOMPlusQueuedComponent
 		void OrderShipped( int orderID );
 	}
 
-	[ ConstructionEnabled ( Default = "data source=sqlserver.example;initial catalog=Northwind;password='';persist security info=True;user id=sa;workstation id=sqlserver.example;packet size=4096" ) ]
+	[ ConstructionEnabled ( Default = "data source=sqlserver.example;initial catalog=Northwind;integrated security=SSPI;persist security info=False;workstation id=sqlserver.example;packet size=4096" ) ]
 	[ Transaction( TransactionOption.Required ) ]
 	public class NorthwindDataBaseAccess : ServicedComponent, ILazyDataBaseAccess 
 	{
@@ -53,14 +53,15 @@ namespace CSharpCOMPlusQueuedComponent
 					orderID ) );
 				oCommand.Connection = oCnn;
 				// Enlists in the component's transaction.
-				oCommand.ExecuteNonQuery();
-				oCnn.Close();
+				using ( oCnn )
+					oCommand.ExecuteNonQuery();
 			}
 			catch( Exception e )
 			{
  				EventLog oEventLog = new EventLog( "Application" );
 				oEventLog.Source = "COMPlusQueuedComponent";
 				oEventLog.WriteEntry( e.Message );
+				throw;
 			}
 		}
 

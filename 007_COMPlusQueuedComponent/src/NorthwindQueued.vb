@@ -4,7 +4,7 @@ Imports System.XML
 Imports System.EnterpriseServices
 
 <Transaction(TransactionOption.Required), _
-ConstructionEnabled(Default:="data source=dbserver.example;initial catalog=Northwind;password='';persist security info=True;user id=sa;workstation id=dbserver.example;packet size=4096")> _
+ConstructionEnabled(Default:="data source=dbserver.example;initial catalog=Northwind;integrated security=SSPI;persist security info=False;workstation id=dbserver.example;packet size=4096")> _
 Public Class NorthwindQueued
      Inherits ServicedComponent
      Implements ILazyDataBaseAccess
@@ -52,16 +52,17 @@ Public Class NorthwindQueued
 
             End With
 
-            command.ExecuteNonQuery()
-            connection.Close()
+            Using connection
+                command.ExecuteNonQuery()
+            End Using
 
         Catch ex As Exception
 
-            ' Errors are written to the Application log and not rethrown, so the method still
-            ' returns normally.
+            ' Errors are written to the Application log and rethrown, so that the call votes to abort.
             Dim eventlog As New System.Diagnostics.EventLog("Application")
             eventlog.Source = "COMPlusQueuedComponent"
             eventlog.WriteEntry(ex.Message)
+            Throw
 
         End Try
 

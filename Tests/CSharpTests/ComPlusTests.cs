@@ -31,11 +31,11 @@ public class CSharpCOMPlusQueuedComponentTests
 	}
 
 	[Fact]
-	public void OrderShippedWithoutAServerWritesToTheApplicationLog()
+	public void OrderShippedWithoutAServerWritesToTheApplicationLogAndThrows()
 	{
 		var log = new EventLog("Application");
 		int before = EventLog.Exists("Application") ? log.Entries.Count : 0;
-		((ILazyDataBaseAccess)new WithoutServer()).OrderShipped(10278);
+		Assert.Throws<SqlException>(() => ((ILazyDataBaseAccess)new WithoutServer()).OrderShipped(10278));
 		Assert.Contains(log.Entries.Cast<EventLogEntry>().Skip(before), e => e.Source == "COMPlusQueuedComponent");
 	}
 }

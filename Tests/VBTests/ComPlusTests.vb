@@ -21,10 +21,10 @@ Public Class COMPlusQueuedComponentTests
     End Sub
 
     <Fact>
-    Public Sub OrderShippedWithoutAServerWritesToTheApplicationLog()
+    Public Sub OrderShippedWithoutAServerWritesToTheApplicationLogAndThrows()
         Dim log As New EventLog("Application")
         Dim before As Integer = If(EventLog.Exists("Application"), log.Entries.Count, 0)
-        CType(New WithoutServer(), ILazyDataBaseAccess).OrderShipped(10365)
+        Assert.Throws(Of SqlException)(Sub() CType(New WithoutServer(), ILazyDataBaseAccess).OrderShipped(10365))
         Assert.Contains(log.Entries.Cast(Of EventLogEntry)().Skip(before), Function(e) e.Source = "COMPlusQueuedComponent")
     End Sub
 
