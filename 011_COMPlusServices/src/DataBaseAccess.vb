@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 Imports System.EnterpriseServices
 Imports System.Runtime.InteropServices
 
-<JustInTimeActivation(True), Transaction(TransactionOption.Required), ConstructionEnabled(Default := "data source=sqlhost.example;initial catalog=Northwind;password='';persist security info=True;user id=sa;workstation id=sqlhost.example;packet size=4096"), ObjectPooling(True, MinPoolSize:=2, MaxPoolSize:=10, CreationTimeout:=20000)> Public Class DataBaseAccess
+<JustInTimeActivation(True), Transaction(TransactionOption.Required), ConstructionEnabled(Default := "data source=sqlhost.example;initial catalog=Northwind;integrated security=SSPI;persist security info=False;workstation id=sqlhost.example;packet size=4096"), ObjectPooling(True, MinPoolSize:=2, MaxPoolSize:=10, CreationTimeout:=20000)> Public Class DataBaseAccess
 	Inherits ServicedComponent
     Dim c_dtLastChanged As DateTime 'Used to check pooled dataset DateTime
 	Dim c_oPooledDataSet As DataSet
@@ -44,7 +44,9 @@ Imports System.Runtime.InteropServices
 
         With Adapter
             .SelectCommand = Cmd
-            .Fill(c_oPooledDataSet, "Employees")
+            Using Cmd.Connection
+                .Fill(c_oPooledDataSet, "Employees")
+            End Using
         End With
 
         c_dtLastChanged = Me.GetLastTimeEmployeeChanged
@@ -61,7 +63,9 @@ Imports System.Runtime.InteropServices
             .Connection = Me.GetConnection
         End With
 
-        Return CDate(Cmd.ExecuteScalar)
+        Using Cmd.Connection
+            Return CDate(Cmd.ExecuteScalar)
+        End Using
     End Function
 
     <AutoComplete(True)> _
@@ -95,7 +99,9 @@ Imports System.Runtime.InteropServices
             .Connection = Me.GetConnection
         End With
 
-        Cmd.ExecuteNonQuery()
+        Using Cmd.Connection
+            Cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     <AutoComplete(True)> _
@@ -128,7 +134,9 @@ Imports System.Runtime.InteropServices
             .Connection = Me.GetConnection
         End With
 
-        Cmd.ExecuteNonQuery()
+        Using Cmd.Connection
+            Cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     'No transaction attribute with the base class is really just descriptive of what is already happening
@@ -143,6 +151,7 @@ Imports System.Runtime.InteropServices
                 Catch
                     'What ever the exception, clean up...
                     ContextUtil.SetAbort()
+                    Throw
                 End Try
             Else
                 'The non HR manager is trying to change salaries too much
@@ -175,7 +184,9 @@ Imports System.Runtime.InteropServices
             .Connection = Me.GetConnection
         End With
 
-        Cmd.ExecuteNonQuery()
+        Using Cmd.Connection
+            Cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
 	Protected Overrides Sub Construct(ByVal s As String)
@@ -184,7 +195,7 @@ Imports System.Runtime.InteropServices
 	End Sub
 
 	Protected Overrides Sub Activate()
-		Me.GetConnection()
+		Me.GetConnection().Close()
 	End Sub
 
 	Protected Overrides Sub Deactivate()
@@ -213,6 +224,7 @@ Imports System.Runtime.InteropServices
 			Return oSqlConnection
 		Catch ex As Exception
 			WriteToLog(ex.Message & " In GetConnection")
+			Throw
 		End Try
 	End Function
 End Class

@@ -5,7 +5,7 @@ using System.EnterpriseServices;
 
 namespace CSharpCOMPlusServices
 {
-    [ConstructionEnabled(Default = @"data source=(server);initial catalog=Northwind;password='';persist security info=True;user id=sa;workstation id=workstation.example;packet size=4096")]
+    [ConstructionEnabled(Default = @"data source=(server);initial catalog=Northwind;integrated security=SSPI;persist security info=False;workstation id=workstation.example;packet size=4096")]
     [ObjectPooling(Enabled = true, MinPoolSize = 2, MaxPoolSize = 10, CreationTimeout = 20000)]
     [Transaction(TransactionOption.Required)]
     public class NorthwindDataBaseAccess : System.EnterpriseServices.ServicedComponent
@@ -51,7 +51,8 @@ namespace CSharpCOMPlusServices
             oSQLCommand.CommandType = CommandType.StoredProcedure;
             oSQLCommand.Connection = GetConnection();
             oAdapter.SelectCommand = oSQLCommand;
-            oAdapter.Fill(c_oPooledDataSet, "Employees");
+            using (oSQLCommand.Connection)
+                oAdapter.Fill(c_oPooledDataSet, "Employees");
 
             c_dtLastChanged = GetLastTimeEmployeeChanged();
 
@@ -61,9 +62,11 @@ namespace CSharpCOMPlusServices
         void WriteToLog(string sMessage)
         {
             // Write to the Windows NT Application Log
-            System.Diagnostics.EventLog oEventLog = new System.Diagnostics.EventLog("Application");
-            oEventLog.Source = "COMPlusServices.NorthwindDataBaseAccess";
-            oEventLog.WriteEntry(sMessage);
+            using (System.Diagnostics.EventLog oEventLog = new System.Diagnostics.EventLog("Application"))
+            {
+                oEventLog.Source = "COMPlusServices.NorthwindDataBaseAccess";
+                oEventLog.WriteEntry(sMessage);
+            }
         }
 
         SqlConnection GetConnection()
@@ -91,8 +94,11 @@ namespace CSharpCOMPlusServices
             oSQLCommand.CommandText = "TimeStampLastEmployeeChange";
             oSQLCommand.CommandType = CommandType.StoredProcedure;
             oSQLCommand.Connection = GetConnection();
-            DateTime dt = (DateTime)oSQLCommand.ExecuteScalar();
-            return dt;
+            using (oSQLCommand.Connection)
+            {
+                DateTime dt = (DateTime)oSQLCommand.ExecuteScalar();
+                return dt;
+            }
         }
 
         [AutoComplete(true)]
@@ -119,7 +125,8 @@ namespace CSharpCOMPlusServices
             oSQLCommand.Parameters.Add(new SqlParameter("@PhotoPath", SqlDbType.NVarChar, 255, ParameterDirection.Input, false, 0, 0, "", DataRowVersion.Current, photoPath));
             oSQLCommand.Parameters.Add(new SqlParameter("@Salary", SqlDbType.Money, 8, ParameterDirection.Input, false, 19, 4, "", DataRowVersion.Current, salary));
             oSQLCommand.Connection = GetConnection();
-            oSQLCommand.ExecuteNonQuery();
+            using (oSQLCommand.Connection)
+                oSQLCommand.ExecuteNonQuery();
         }
 
         [AutoComplete(true)]
@@ -145,7 +152,8 @@ namespace CSharpCOMPlusServices
             oSQLCommand.Parameters.Add(new SqlParameter("@PhotoPath", SqlDbType.NVarChar, 255, ParameterDirection.Input, false, 0, 0, "", DataRowVersion.Current, photoPath));
             oSQLCommand.Parameters.Add(new SqlParameter("@Salary", SqlDbType.Money, 8, ParameterDirection.Input, false, 19, 4, "", DataRowVersion.Current, salary));
             oSQLCommand.Connection = GetConnection();
-            oSQLCommand.ExecuteNonQuery();
+            using (oSQLCommand.Connection)
+                oSQLCommand.ExecuteNonQuery();
         }
 
         public void ChangeEmployeesSalary(decimal increase)
@@ -165,6 +173,7 @@ namespace CSharpCOMPlusServices
                     catch(Exception)
                     {
                         ContextUtil.SetAbort();
+                        throw;
                     }
                 }
                 else
@@ -198,13 +207,14 @@ namespace CSharpCOMPlusServices
         oSQLCommand.CommandType = CommandType.StoredProcedure;
         oSQLCommand.Parameters.Add(new SqlParameter("@Increase", SqlDbType.Money, 8, ParameterDirection.Input, false, 19, 4, "", DataRowVersion.Current, increase));
         oSQLCommand.Connection = GetConnection();
-        oSQLCommand.ExecuteNonQuery();
+        using (oSQLCommand.Connection)
+            oSQLCommand.ExecuteNonQuery();
         }
 
         protected override void Activate()
         {
             // Called when object is activated from pool.
-            GetConnection();
+            GetConnection().Close();
         }
 
         protected override bool CanBePooled()

@@ -42,6 +42,14 @@ public class CSharpCOMPlusQueuedComponentTests
 
 public class CSharpCOMPlusServicesTests
 {
+	// One pooled connection: a call that leaves its connection open makes the next one wait for it and fail.
+	class OnOneConnection : CSharpCOMPlusServices.NorthwindDataBaseAccess
+	{
+		protected override void Construct(string s) { base.Construct("data source=localhost;initial catalog=Northwind;user id=sa;max pool size=1;connect timeout=2"); }
+
+		public void LoseTheServer() { base.Construct("data source=localhost,1;user id=sa;connect timeout=2"); }
+	}
+
 	static void Update(CSharpCOMPlusServices.NorthwindDataBaseAccess access, string title) =>
 		access.UpdateEmployee(3, "Leverling", "Janet", title, "Ms.", new DateTime(1963, 8, 30), new DateTime(1992, 4, 1),
 			"722 Moss Bay Blvd.", "Kirkland", "WA", "98033", "USA", "(206) 555-3412", "3355", 2, "janet.bmp", 2500);
@@ -62,6 +70,21 @@ public class CSharpCOMPlusServicesTests
 			var changed = access.GetEmployees();
 			Assert.NotSame(first, changed);
 			Assert.Same(changed, access.GetEmployees());
+		}
+	}
+
+	[Fact]
+	public void EachCallReleasesItsConnection()
+	{
+		using (var access = new OnOneConnection())
+		{
+			access.GetEmployees();
+			access.GetEmployees();
+			Update(access, "Sales Representative");
+			access.AddEmployee("Pooled", "Eve", "Trainee", "Ms.", new DateTime(1990, 1, 2), new DateTime(2020, 3, 4),
+				"1 Main St.", "Seattle", "WA", "98101", "USA", "(206) 555-0100", "1234", 2, "eve.bmp", 1500);
+			access.ChangeEmployeesSalary(0);
+			Assert.Contains(Employees(access), r => (string)r["LastName"] == "Pooled");
 		}
 	}
 
@@ -101,6 +124,10 @@ public class CSharpCOMPlusServicesTests
 			Thread.CurrentPrincipal = new GenericPrincipal(new GenericIdentity("manager"), new[] { "HumanResourcesManager" });
 			access.ChangeEmployeesSalary(6000);
 			Assert.Equal(salaries + 11000 * count, Salaries(access));
+
+			var lost = new OnOneConnection();
+			lost.LoseTheServer();
+			Assert.Throws<SqlException>(() => lost.ChangeEmployeesSalary(6000));
 		}
 		finally
 		{

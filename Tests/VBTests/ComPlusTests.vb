@@ -32,6 +32,19 @@ End Class
 
 Public Class COMPlusServicesTests
 
+    ' One pooled connection: a call that leaves its connection open makes the next one wait for it and fail.
+    Private Class OnOneConnection
+        Inherits DataBaseAccess
+
+        Protected Overrides Sub Construct(ByVal s As String)
+            MyBase.Construct("data source=localhost;initial catalog=Northwind;user id=sa;max pool size=1;connect timeout=2")
+        End Sub
+
+        Public Sub LoseTheServer()
+            MyBase.Construct("data source=localhost,1;user id=sa;connect timeout=2")
+        End Sub
+    End Class
+
     Private Shared Sub Update(ByVal access As DataBaseAccess, ByVal title As String)
         access.UpdateEmployee(3, "Leverling", "Janet", title, "Ms.", New DateTime(1963, 8, 30), New DateTime(1992, 4, 1), _
             "722 Moss Bay Blvd.", "Kirkland", "WA", "98033", "USA", "(206) 555-3412", "3355", 2, "janet.bmp", 2500D)
@@ -54,6 +67,19 @@ Public Class COMPlusServicesTests
             Dim changed As DataSet = access.GetEmployees()
             Assert.NotSame(first, changed)
             Assert.Same(changed, access.GetEmployees())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachCallReleasesItsConnection()
+        Using access As New OnOneConnection()
+            access.GetEmployees()
+            access.GetEmployees()
+            Update(access, "Sales Representative")
+            access.AddEmployee("Pooled", "Eve", "Trainee", "Ms.", New DateTime(1990, 1, 2), New DateTime(2020, 3, 4), _
+                "1 Main St.", "Seattle", "WA", "98101", "USA", "(206) 555-0100", "1234", 2, "eve.bmp", 1500D)
+            access.ChangeEmployeesSalary(0D)
+            Assert.Contains(Employees(access), Function(r) CStr(r("LastName")) = "Pooled")
         End Using
     End Sub
 
@@ -89,6 +115,10 @@ Public Class COMPlusServicesTests
                 Thread.CurrentPrincipal = New GenericPrincipal(New GenericIdentity("manager"), New String() {"HumanResourcesManager"})
                 access.ChangeEmployeesSalary(6000D)
                 Assert.Equal(before + 11000D * count, Salaries(access))
+
+                Dim lost As New OnOneConnection()
+                lost.LoseTheServer()
+                Assert.Throws(Of SqlException)(Sub() lost.ChangeEmployeesSalary(6000D))
             Finally
                 Thread.CurrentPrincipal = principal
             End Try
