@@ -20,7 +20,7 @@ namespace DataLibrary {
 				if (products == null) {
 					SqlConnection connectionOne = new SqlConnection();
 					connectionOne.ConnectionString = connectString;
-					products = new DataSet();
+					DataSet productsset = new DataSet();
 					SqlDataAdapter dataAdapterOne = new SqlDataAdapter();
 					dataAdapterOne.SelectCommand = new SqlCommand();
 					dataAdapterOne.SelectCommand.CommandText = "SELECT CategoryName, ProductName, QuantityPerUnit, UnitsInStock, Discontinued FROM [Products by Category]";
@@ -36,7 +36,8 @@ namespace DataLibrary {
 																											new DataColumnMapping("Discontinued", "Discontinued")})});
 					// Fill opens the closed connection and closes it again afterwards, so the
 					// Close call below has no effect.
-					dataAdapterOne.Fill(products);
+					dataAdapterOne.Fill(productsset);
+					products = productsset;
 					connectionOne.Close();
 				}
 				return products;
