@@ -58,6 +58,10 @@ Public Class Form1
 		Catch theException As Exception
 			MsgBox("Got exception " & theException.ToString & _
 					" from " & theException.Source)
+		Finally
+			' Readers that an exception left open would block the shared connection for every later view.
+			If Not rdDetail Is Nothing Then rdDetail.Close()
+			If Not rdSrc Is Nothing Then rdSrc.Close()
 		End Try
 
 	End Sub
@@ -115,6 +119,10 @@ Public Class Form1
 		Catch theException As Exception
 			MsgBox("Got exception " & theException.ToString & _
 					" from " & theException.Source)
+		Finally
+			If Not rdDetail Is Nothing Then rdDetail.Close()
+			If Not rdMaster Is Nothing Then rdMaster.Close()
+			If Not rdSrc Is Nothing Then rdSrc.Close()
 		End Try
 
 	End Sub
@@ -180,6 +188,10 @@ Public Class Form1
 		Catch theException As Exception
 			MsgBox("Got exception " & theException.ToString & _
 					" from " & theException.Source)
+		Finally
+			If Not rdDetail Is Nothing Then rdDetail.Close()
+			If Not rdMaster Is Nothing Then rdMaster.Close()
+			If Not rdSrc Is Nothing Then rdSrc.Close()
 		End Try
 
 	End Sub
