@@ -5,9 +5,9 @@ using Microsoft.VisualBasic;
 
 namespace NETdll
 {
-	[Guid("E569C0D2-2839-44c2-98D6-4170F6A84A0F")]
+	[Guid(NETclass.ClassId)]
 	[ComSourceInterfaces("NETdll.NETclass+__NETclass")]
-	[ComClass("E569C0D2-2839-44c2-98D6-4170F6A84A0F", "A8AEA57C-0389-4a06-BCD0-E394327E881C", "75E5292E-BE47-4eac-962E-6AD9DD0AEDD0")]
+	[ComClass(NETclass.ClassId, NETclass.InterfaceId, NETclass.EventsId)]
 	[ClassInterface(ClassInterfaceType.None)]
 	public class NETclass : NETclass._NETclass
 	{
@@ -16,13 +16,13 @@ namespace NETdll
 		private MyEventEventHandler MyEventEvent;
 
 		/// <summary>
-		/// These three values must stay equal to the Guid and ComClass attribute values above.
+		/// The Guid and ComClass attributes take their values from these three.
 		/// </summary>
 		internal const string ClassId = "E569C0D2-2839-44c2-98D6-4170F6A84A0F";
 		internal const string InterfaceId = "A8AEA57C-0389-4a06-BCD0-E394327E881C";
 		internal const string EventsId = "75E5292E-BE47-4eac-962E-6AD9DD0AEDD0";
 
-		[Guid("A8AEA57C-0389-4a06-BCD0-E394327E881C")]
+		[Guid(InterfaceId)]
 		public interface _NETclass
 		{
 			[DispId(1)]
@@ -35,7 +35,7 @@ namespace NETdll
 			void RaiseTheEvent();
 		}
 
-		[Guid("75E5292E-BE47-4eac-962E-6AD9DD0AEDD0")]
+		[Guid(EventsId)]
 		[InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
 		public interface __NETclass
 		{
@@ -53,12 +53,12 @@ namespace NETdll
 			[MethodImpl(MethodImplOptions.Synchronized)]
 			add
 			{
-				MyEventEvent = (MyEventEventHandler)Delegate.Combine(MyEventEvent, value);
+				MyEventEvent += value;
 			}
 			[MethodImpl(MethodImplOptions.Synchronized)]
 			remove
 			{
-				MyEventEvent = (MyEventEventHandler)Delegate.Remove(MyEventEvent, value);
+				MyEventEvent -= value;
 			}
 		}
 

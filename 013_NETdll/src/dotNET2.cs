@@ -22,14 +22,14 @@ namespace NETdll
 		[SpecialName]
 		public virtual void add_MyEvent(_NETclass.MyEventEventHandler obj)
 		{
-			MyEventEvent = (_NETclass.MyEventEventHandler)Delegate.Combine(MyEventEvent, obj);
+			MyEventEvent += obj;
 		}
 
 		[MethodImpl(MethodImplOptions.Synchronized)]
 		[SpecialName]
 		public virtual void remove_MyEvent(_NETclass.MyEventEventHandler obj)
 		{
-			MyEventEvent = (_NETclass.MyEventEventHandler)Delegate.Remove(MyEventEvent, obj);
+			MyEventEvent -= obj;
 		}
 
 		public string GetString()
